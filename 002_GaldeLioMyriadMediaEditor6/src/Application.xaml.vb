@@ -154,7 +154,7 @@ Partial Class Application
             IO.File.WriteAllText(macroCommandHtmlFile, Commands.ProcessorBase.GetAvailableCommandsHtml())
 
             Try
-                Process.Start(macroCommandHtmlFile)
+                Process.Start(New ProcessStartInfo(macroCommandHtmlFile) With {.UseShellExecute = True})
             Catch exIgnored As Exception
                 ' Try opening in the default application (which for html will be the browser
                 ' do nothing if it fails

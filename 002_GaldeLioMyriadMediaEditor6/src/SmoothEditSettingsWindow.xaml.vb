@@ -77,7 +77,7 @@ Partial Class SmoothEditSettingsWindow
         ' Add any initialization after the InitializeComponent() call.
     End Sub
 
-    Private Sub cmdOK_Click(sender As Object, e As Windows.RoutedEventArgs) Handles OkButton.Click
+    Private Sub cmdOK_Click(sender As Object, e As RoutedEventArgs) Handles OkButton.Click
         With _MediaDevices
             ' Rows are matched by DeviceType rather than position. Each row's DeviceUid has been
             ' updated by the two-way ComboBox binding.
@@ -102,7 +102,7 @@ Partial Class SmoothEditSettingsWindow
     End Sub 'cmdOK_Click
 
 
-    Private Sub cancelButton_Click(sender As Object, e As Windows.RoutedEventArgs) Handles CancelButton.Click
+    Private Sub cancelButton_Click(sender As Object, e As RoutedEventArgs) Handles CancelButton.Click
         _WindowWatcher.UserClickedCancel()
     End Sub 'cancelButton_Click
 

@@ -37,6 +37,24 @@ Public Class SmoothEditTransformWindow
         _WindowWatcher.UserClickedCancel()
     End Sub
 
+    ''' <summary>
+    ''' Titles the window with the TransformType's description and shows that function's panel
+    ''' alone (Normalise's for RMSNormalise too).
+    ''' </summary>
+    Private Sub SmoothEditTransformWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Title = GaldeLio.Common6.EnumFunctions.EnumDescription(TransformType)
+        Dim panels As New Dictionary(Of TransformTypeEnum, FrameworkElement) From {
+            {TransformTypeEnum.MixPaste, MixPastePanel}, {TransformTypeEnum.Amplify, AmplifyPanel},
+            {TransformTypeEnum.Normalise, NormalisePanel}, {TransformTypeEnum.RMSNormalise, NormalisePanel},
+            {TransformTypeEnum.Vibrato, VibratoPanel}, {TransformTypeEnum.Compand, CompandPanel},
+            {TransformTypeEnum.Delay, DelayPanel}, {TransformTypeEnum.Flanger, FlangerPanel},
+            {TransformTypeEnum.DeleteSilence, DeleteSilencePanel}, {TransformTypeEnum.TimeStretch, TimeStretchPanel},
+            {TransformTypeEnum.PitchShift, PitchShiftPanel}}
+        For Each panel In panels.Values
+            panel.Visibility = If(panel Is panels(TransformType), Visibility.Visible, Visibility.Collapsed)
+        Next
+    End Sub
+
     Private _TransformType As TransformTypeEnum
     Public Property TransformType As TransformTypeEnum
         Get
