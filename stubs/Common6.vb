@@ -97,7 +97,6 @@ Namespace GaldeLio.Common6
     End Module
 
     Public Enum DebugMode
-        Normal
         Verbose
         Warning
     End Enum
@@ -283,11 +282,10 @@ Namespace GaldeLio.Common6
             End Sub
         End Class
 
-        Private ReadOnly _Application As Application
         Private _ApplicationName As String
 
         Public Sub New(application As Application, enabled As Boolean)
-            _Application = application
+            Append($"Metrics: created for {application.GetType().FullName}")
         End Sub
 
         Public Sub InitializeApplication(params As InitMetricsParams, applicationName As String)

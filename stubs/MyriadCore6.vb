@@ -6,7 +6,6 @@ Namespace GaldeLio.MyriadCore6
 
     ''' <summary>Where a name matches a v4 log item type, its value is that v4 code.</summary>
     Public Enum MyriadItemTypes
-        eEmpty = 0
         eAdvert = 4
         Advert = eAdvert
         eSong = 7
@@ -32,7 +31,6 @@ Namespace GaldeLio.MyriadCore6
 
     <Flags>
     Public Enum LogItemFlagsEnum
-        efNone = 0
         efNotDroppable = &H1
         efNotFadeable = &H2
         efAutoEnded = &H4
@@ -53,25 +51,20 @@ Namespace GaldeLio.MyriadCore6
     End Enum
 
     Public Enum LogItemAbsoluteStartTypeEnum
-        eAbsoluteStartNone = 0
-        eAbsoluteStartFixed = 1
         eAbsoluteStartSplitend = 2
     End Enum
 
     Public Enum MediaItemTypes
         Audio = 0
-        Video = 1
     End Enum
 
     <Flags>
     Public Enum MediaStatusFlags
-        None = 0
         Deleted = 1
     End Enum
 
     Public Enum MediaFilePartFlags
-        Audio = 1
-        PreviewFile = 2
+        PreviewFile = 1
     End Enum
 
     Public Enum MediaTransferFormatEnum

@@ -12,7 +12,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Module DbCoreShared
 
         Public Enum QaeModeEnum
-            Manual
             Rotation
         End Enum
 

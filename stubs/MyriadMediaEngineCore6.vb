@@ -154,7 +154,6 @@ Namespace GaldeLio.Multimedia6
         Public Enum FormatTypeEnum
             Unknown
             Wav
-            Mp3
             Opus
         End Enum
         Public Property FormatType As FormatTypeEnum

@@ -7,7 +7,6 @@ Namespace GaldeLio.SmoothStream6
 
     Public Enum MediaDeviceTypeEnum
         Play
-        Record
     End Enum
 
     Public Class PlayerDeviceInfo
