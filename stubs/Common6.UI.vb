@@ -3,9 +3,8 @@
 Namespace GaldeLio.Common6.UI
 
     Public Module CommonUIShared
-        Friend DebugConfig As DebugSharedConfig
         Public Sub SetDebugMode(config As DebugSharedConfig)
-            DebugConfig = config
+            CommonShared.SetDebugMode(config)
         End Sub
     End Module
 

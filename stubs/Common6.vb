@@ -90,9 +90,9 @@ Namespace GaldeLio.Common6
     End Class
 
     Public Module CommonShared
-        Friend DebugConfig As DebugSharedConfig
+        ''' <summary>The libraries write their debug lines with the given configuration.</summary>
         Public Sub SetDebugMode(config As DebugSharedConfig)
-            DebugConfig = config
+            Debug.SharedConfig = config
         End Sub
     End Module
 
@@ -104,7 +104,16 @@ Namespace GaldeLio.Common6
     ''' <summary>Lines into a log file under the local application data folder.</summary>
     Public Module Debug
 
-        Public ReadOnly Property SharedConfig As New DebugSharedConfig
+        Private _SharedConfig As New DebugSharedConfig
+
+        Public Property SharedConfig As DebugSharedConfig
+            Get
+                Return _SharedConfig
+            End Get
+            Friend Set(value As DebugSharedConfig)
+                _SharedConfig = value
+            End Set
+        End Property
 
         Public Sub InitDebug(commandLine As List(Of String))
             Dim name = IO.Path.GetFileNameWithoutExtension(If(commandLine?.FirstOrDefault(), "GaldeLio"))

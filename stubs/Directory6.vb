@@ -6,9 +6,8 @@ Imports GaldeLio.MyriadDatabaseCore6
 Namespace GaldeLio.Directory6
 
     Public Module DirectoryShared
-        Friend DebugConfig As DebugSharedConfig
         Public Sub SetDebugMode(config As DebugSharedConfig)
-            DebugConfig = config
+            CommonShared.SetDebugMode(config)
         End Sub
     End Module
 

@@ -339,9 +339,8 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6.UI
 
     Public Module DbCoreUIShared
-        Friend DebugConfig As DebugSharedConfig
         Public Sub SetDebugMode(config As DebugSharedConfig)
-            DebugConfig = config
+            CommonShared.SetDebugMode(config)
         End Sub
 
         ''' <summary>A dialog with the station database's and the directory's settings; True when closed with OK.</summary>

@@ -125,28 +125,37 @@ Namespace GaldeLio.MyriadDatabaseCore6
             progress.CurrentActionSuccess = If(success, ProgressItem.SuccessEnum.Success, ProgressItem.SuccessEnum.Failed)
         End Sub
 
-        Public Function ImportMediaFileAsync(mediaId As Integer, fileName As String, params As ImportMediaFileParams, silent As Boolean) As Task(Of SuccessResult)
+        ''' <summary>Runs store, which writes the item under the id, and reports how it went.</summary>
+        Private Function Import(mediaId As Integer, description As String, progress As ProgressClass, silent As Boolean,
+                                store As Action, caption As String) As Task(Of SuccessResult)
             Dim result As New SuccessResult
             Try
-                Dim settings = params.Settings
-                Dim item As New MediaItem With {
-                    .MediaId = mediaId,
-                    .ItemTitle = If(settings.ForceItemTitle, IO.Path.GetFileNameWithoutExtension(fileName)),
-                    .FirstArtistName = settings.ForceFirstArtistName,
-                    .ItemDescription = settings.ForceItemDescription,
-                    .DisplayAs = settings.ForceDisplayAs,
-                    .DisplayBy = settings.ForceDisplayBy,
-                    .ItemType = If(settings.ForceItemType, MediaItemTypes.Audio)}
-                item.Attributes.AddRange(settings.ForceAttributes)
-                StoreItem(item, Sub(target) File.Copy(fileName, target, True), IO.Path.GetExtension(fileName))
-                _Database.LogAction($"Media {mediaId} imported from '{fileName}'")
+                store()
+                _Database.LogAction($"Media {mediaId} imported from {description}")
                 result.Success = True
             Catch ex As Exception
-                ReportError($"importing '{fileName}' into media item {mediaId}", ex, silent)
+                ReportError($"importing {description} into media item {mediaId}", ex, silent)
                 result.Message = ex.Message
             End Try
-            Report(params.Progress, $"Import media {mediaId}", result.Success)
+            Report(progress, $"{caption} {mediaId}", result.Success)
             Return Task.FromResult(result)
+        End Function
+
+        Public Function ImportMediaFileAsync(mediaId As Integer, fileName As String, params As ImportMediaFileParams, silent As Boolean) As Task(Of SuccessResult)
+            Return Import(mediaId, $"'{fileName}'", params.Progress, silent,
+                Sub()
+                    Dim settings = params.Settings
+                    Dim item As New MediaItem With {
+                        .MediaId = mediaId,
+                        .ItemTitle = If(settings.ForceItemTitle, IO.Path.GetFileNameWithoutExtension(fileName)),
+                        .FirstArtistName = settings.ForceFirstArtistName,
+                        .ItemDescription = settings.ForceItemDescription,
+                        .DisplayAs = settings.ForceDisplayAs,
+                        .DisplayBy = settings.ForceDisplayBy,
+                        .ItemType = If(settings.ForceItemType, MediaItemTypes.Audio)}
+                    item.Attributes.AddRange(settings.ForceAttributes)
+                    StoreItem(item, Sub(target) File.Copy(fileName, target, True), IO.Path.GetExtension(fileName))
+                End Sub, "Import media")
         End Function
 
         ''' <summary>Marks the item Deleted and removes its files; False when there is no item.</summary>
@@ -245,25 +254,18 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>Reads a transport file's record and audio back into the given id.</summary>
         Public Function ImportTransportFileAsync(mediaId As Integer, fileName As String, params As ImportTransportFileParams, silent As Boolean) As Task(Of SuccessResult)
-            Dim result As New SuccessResult
-            Try
-                Using zip = ZipFile.OpenRead(fileName)
-                    Dim item As MediaItem
-                    Using reader As New StreamReader(zip.GetEntry(TRANSPORT_RECORD).Open())
-                        item = JsonConvert.DeserializeObject(Of MediaItem)(reader.ReadToEnd())
+            Return Import(mediaId, $"the transport file '{fileName}'", params.Progress, silent,
+                Sub()
+                    Using zip = ZipFile.OpenRead(fileName)
+                        Dim item As MediaItem
+                        Using reader As New StreamReader(zip.GetEntry(TRANSPORT_RECORD).Open())
+                            item = JsonConvert.DeserializeObject(Of MediaItem)(reader.ReadToEnd())
+                        End Using
+                        Dim audio = zip.Entries.First(Function(e) e.FullName.StartsWith(TRANSPORT_AUDIO))
+                        item.MediaId = mediaId
+                        StoreItem(item, Sub(target) audio.ExtractToFile(target, True), IO.Path.GetExtension(audio.FullName))
                     End Using
-                    Dim audio = zip.Entries.First(Function(e) e.FullName.StartsWith(TRANSPORT_AUDIO))
-                    item.MediaId = mediaId
-                    StoreItem(item, Sub(target) audio.ExtractToFile(target, True), IO.Path.GetExtension(audio.FullName))
-                End Using
-                _Database.LogAction($"Media {mediaId} imported from the transport file '{fileName}'")
-                result.Success = True
-            Catch ex As Exception
-                ReportError($"importing the transport file '{fileName}' into media item {mediaId}", ex, silent)
-                result.Message = ex.Message
-            End Try
-            Report(params.Progress, $"Import transport file {mediaId}", result.Success)
-            Return Task.FromResult(result)
+                End Sub, "Import transport file")
         End Function
 
         ''' <summary>The artist's id, added to the document when the name is new.</summary>

@@ -121,9 +121,8 @@ End Namespace
 Namespace GaldeLio.MyriadMediaEngineCore6.UI
 
     Public Module MediaEngCoreUIShared
-        Friend DebugConfig As DebugSharedConfig
         Public Sub SetDebugMode(config As DebugSharedConfig)
-            DebugConfig = config
+            CommonShared.SetDebugMode(config)
         End Sub
     End Module
 

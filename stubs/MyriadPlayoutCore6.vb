@@ -8,9 +8,8 @@ Imports GaldeLio.MyriadMediaEngineCore6
 Namespace GaldeLio.MyriadPlayoutCore6
 
     Public Module PlayoutCoreShared
-        Friend DebugConfig As DebugSharedConfig
         Public Sub SetDebugMode(config As DebugSharedConfig)
-            DebugConfig = config
+            CommonShared.SetDebugMode(config)
         End Sub
     End Module
 
