@@ -13,7 +13,6 @@ Partial Class SmoothEditWindow
 
     Private _MediaDevices As MediaDevicesSettings
     Private _MediaId As Integer
-    Private _AudioFile As String
     Private _Audio As SmoothEditAudio
 
     ' The values of each transform, kept from its last use.
@@ -60,11 +59,11 @@ Partial Class SmoothEditWindow
         End If
         Title = $"Media Editor - {mediaId}: {item.ItemTitle}"
         ItemTitleText.Text = item.ItemTitle
-        _AudioFile = media.ReadItemLocation(mediaId, DataLocations.LocationTypeEnum.Full, False)
+        Dim audioFile = media.ReadItemLocation(mediaId, DataLocations.LocationTypeEnum.Full, False)
         Try
-            _Audio = Await Task.Run(Function() SmoothEditAudio.Load(_AudioFile))
+            _Audio = Await Task.Run(Function() SmoothEditAudio.Load(audioFile))
         Catch ex As Exception
-            ___BRDebug.ReportError($"reading the audio '{_AudioFile}'", ex, False)
+            ___BRDebug.ReportError($"reading the audio '{audioFile}'", ex, False)
         End Try
         ShowAudio()
     End Function
