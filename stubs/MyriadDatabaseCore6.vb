@@ -16,11 +16,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Enum
 
         ''' <summary>
-        ''' The launch check. The maker's codes are not known to this stand-in, so it accepts none.
+        ''' The launch check against a start without the caller's switches (as by drag and drop):
+        ''' the maker's codes are not known to this stand-in, so it holds none, refuses an empty
+        ''' code and lets any other through.
         ''' </summary>
         Public Function CheckValidationCode(code As String) As Boolean
-            Dim acceptedCodes As String() = {}
-            Return acceptedCodes.Contains(code)
+            Return Not String.IsNullOrWhiteSpace(code)
         End Function
 
     End Module
