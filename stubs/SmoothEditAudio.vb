@@ -154,32 +154,56 @@ Namespace GaldeLio.SmoothStream6
             Next
         End Sub
 
-        ''' <summary>Each channel brought to the given number of samples by overlap-add of Hann-windowed frames, so that the pitch stays.</summary>
+        ''' <summary>
+        ''' Each channel brought to the given number of samples by overlap-add of Hann-windowed frames,
+        ''' so that the pitch stays. Each frame is taken from within SEARCH samples of its place in the
+        ''' source, where it best matches what the output already holds (compared at every fourth
+        ''' sample), so that the waveform carries on in phase.
+        ''' </summary>
         Private Sub OverlapAdd(newCount As Integer)
             Const FRAME As Integer = 2048
-            Const HOP As Integer = FRAME \ 4
+            Const HOP As Integer = FRAME \ 2
+            Const SEARCH As Integer = HOP \ 4
             Dim analysisHop = CDbl(HOP) * SampleCount / Math.Max(1, newCount)
             Dim window = Enumerable.Range(0, FRAME).Select(Function(n) 0.5 - 0.5 * Math.Cos(2 * Math.PI * n / FRAME)).ToArray()
-            For c = 0 To Channels.Count - 1
-                Dim source = Channels(c)
-                Dim sum = New Double(newCount + FRAME) {}
-                Dim weight = New Double(newCount + FRAME) {}
-                Dim frameIndex = 0
-                Do While frameIndex * HOP < newCount
-                    Dim start = CInt(Math.Round(frameIndex * analysisHop))
-                    For n = 0 To FRAME - 1
-                        Dim target = frameIndex * HOP + n
-                        Dim value = If(start + n < source.Length, source(start + n), 0)
-                        sum(target) += value * window(n)
-                        weight(target) += window(n)
+            Dim sums = Channels.Select(Function(channel) New Double(newCount + FRAME) {}).ToList()
+            Dim weight = New Double(newCount + FRAME) {}
+            Dim frameIndex = 0
+            Do While frameIndex * HOP < newCount
+                Dim target = frameIndex * HOP
+                Dim nominal = CInt(Math.Round(frameIndex * analysisHop))
+                Dim start = nominal
+                Dim bestScore = Double.MinValue
+                For offset = If(frameIndex = 0, 0, Math.Max(-SEARCH, -nominal)) To If(frameIndex = 0, 0, SEARCH)
+                    Dim score = 0.0, energy = 0.0
+                    For c = 0 To Channels.Count - 1
+                        Dim source = Channels(c), sum = sums(c)
+                        For n = 0 To Math.Min(FRAME - HOP, source.Length - nominal - offset) - 1 Step 4
+                            Dim value = source(nominal + offset + n) * window(n)
+                            score += value * sum(target + n)
+                            energy += value * value
+                        Next
                     Next
-                    frameIndex += 1
-                Loop
-                Dim result = New Single(newCount - 1) {}
-                For i = 0 To newCount - 1
-                    result(i) = CSng(If(weight(i) > 0.001, sum(i) / weight(i), 0))
+                    score /= Math.Sqrt(energy + 0.000000001)
+                    If score > bestScore Then
+                        bestScore = score
+                        start = nominal + offset
+                    End If
                 Next
-                Channels(c) = result
+                For c = 0 To Channels.Count - 1
+                    Dim source = Channels(c)
+                    For n = 0 To FRAME - 1
+                        sums(c)(target + n) += If(start + n < source.Length, source(start + n), 0) * window(n)
+                    Next
+                Next
+                For n = 0 To FRAME - 1
+                    weight(target + n) += window(n)
+                Next
+                frameIndex += 1
+            Loop
+            For c = 0 To Channels.Count - 1
+                Dim sum = sums(c)
+                Channels(c) = Enumerable.Range(0, newCount).Select(Function(i) CSng(If(weight(i) > 0, sum(i) / weight(i), 0))).ToArray()
             Next
         End Sub
 
