@@ -70,11 +70,11 @@ Namespace GaldeLio.Common6
             Return day * 24 + value.Hour
         End Function
 
-        ''' <summary>Reads a date in the invariant form (ISO 8601 included), else in the current culture.</summary>
+        ''' <summary>Reads a date in the current culture, else in the invariant form (ISO 8601 included).</summary>
         Public Function ParseDate(text As String) As DateTime
             Dim result As DateTime
-            If DateTime.TryParse(text, CultureInfo.InvariantCulture, DateTimeStyles.None, result) Then Return result
-            Return DateTime.Parse(text, CultureInfo.CurrentCulture)
+            If DateTime.TryParse(text, CultureInfo.CurrentCulture, DateTimeStyles.None, result) Then Return result
+            Return DateTime.Parse(text, CultureInfo.InvariantCulture)
         End Function
 
         Public Function ToInvariantString(value As Integer) As String

@@ -52,6 +52,7 @@ Namespace GaldeLio.Directory6
         Private ReadOnly _ProductInfo As ProductInfo
         Private _DataFolder As String
         Private _EventsFile As String
+        Private ReadOnly _EventsLock As New Object
 
         Public Sub New(productInfo As ProductInfo)
             _ProductInfo = productInfo
@@ -83,10 +84,14 @@ Namespace GaldeLio.Directory6
             Return True
         End Function
 
-        Public Async Function AddEventAsync(eventItem As EventItem) As Task
-            If _EventsFile Is Nothing Then Return
+        ''' <summary>Appends the event whole before the next one starts, as events can be raised back to back.</summary>
+        Public Function AddEventAsync(eventItem As EventItem) As Task
+            If _EventsFile Is Nothing Then Return Task.CompletedTask
             If eventItem.Application Is Nothing Then eventItem.Application = _ProductInfo.ApplicationName
-            Await IO.File.AppendAllTextAsync(_EventsFile, JsonConvert.SerializeObject(eventItem) & Environment.NewLine)
+            SyncLock _EventsLock
+                IO.File.AppendAllText(_EventsFile, JsonConvert.SerializeObject(eventItem) & Environment.NewLine)
+            End SyncLock
+            Return Task.CompletedTask
         End Function
 
         Public Function LogApplicationLoadedAsync(info As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo,

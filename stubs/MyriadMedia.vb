@@ -187,12 +187,15 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 Return False
             End If
             Try
-                Dim copy = JsonConvert.DeserializeObject(Of MediaItem)(JsonConvert.SerializeObject(source))
-                copy.MediaId = destId
-                StoreItem(copy, Sub(target) File.Copy(sourceAudio, target, True), IO.Path.GetExtension(sourceAudio))
-                If move Then
-                    DeleteFiles(sourceId)
-                    Items.Remove(sourceId)
+                ' A copy or move onto itself leaves the item and its audio as they are.
+                If destId <> sourceId Then
+                    Dim copy = JsonConvert.DeserializeObject(Of MediaItem)(JsonConvert.SerializeObject(source))
+                    copy.MediaId = destId
+                    StoreItem(copy, Sub(target) File.Copy(sourceAudio, target, True), IO.Path.GetExtension(sourceAudio))
+                    If move Then
+                        DeleteFiles(sourceId)
+                        Items.Remove(sourceId)
+                    End If
                 End If
                 _Database.LogAction($"Media {sourceId} {If(move, "moved", "copied")} to {destId}")
             Catch ex As Exception
