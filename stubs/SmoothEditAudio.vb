@@ -174,7 +174,8 @@ Namespace GaldeLio.SmoothStream6
                 Dim nominal = CInt(Math.Round(frameIndex * analysisHop))
                 Dim start = nominal
                 Dim bestScore = Double.MinValue
-                For offset = If(frameIndex = 0, 0, Math.Max(-SEARCH, -nominal)) To If(frameIndex = 0, 0, SEARCH)
+                Dim reach = If(frameIndex = 0, 0, SEARCH)
+                For offset = Math.Max(-reach, -nominal) To reach
                     Dim score = 0.0, energy = 0.0
                     For c = 0 To Channels.Count - 1
                         Dim source = Channels(c), sum = sums(c)
