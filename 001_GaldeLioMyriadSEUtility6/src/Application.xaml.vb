@@ -1217,7 +1217,7 @@ LogExit:
                           .LastHourUtc = dateStopSequence,
                           .Reason = MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum.Delete
                   }
-                If Not Await mlLog.DeleteHoursAsync(deleteHoursParams, progress:=_ProgressWindow?.Progress) Then blnSuccess = False
+                If Not Await mlLog.DeleteHoursAsync(deleteHoursParams, progress:=_ProgressWindow?.Progress, silent:=_CMDLineSilent) Then blnSuccess = False
 
               Else
 
@@ -1232,7 +1232,7 @@ LogExit:
                   End If
                   If Not Await mlLog.DeleteHourAsync(dtHour,
                                                      reason:=MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum.Delete,
-                                                     silent:=False) Then blnSuccess = False
+                                                     silent:=_CMDLineSilent) Then blnSuccess = False
 
                 Next
 
@@ -1284,7 +1284,8 @@ LogExit:
             If liLogItems.Count > 0 Then
 
               ' A batch is only written when the next HourStart arrives. This extra HourStart
-              ' flushes the final hour read. An empty read adds nothing and writes nothing.
+              ' flushes the final hour read, and is not counted as an hour. An empty read adds
+              ' nothing and writes nothing.
               liLogItems.Add(New ILog.HourStartItem().GetAsLogItem)
 
             End If
@@ -1343,7 +1344,7 @@ LogExit:
 
                   'Only write data if they are different
                   '---------------------------------------
-                  lngCountHours += 1
+                  If i < liLogItems.Count - 1 Then lngCountHours += 1
                   If liSaveLog.Count > 0 Then
 
                     ' The batch's hour comes from its first item, which is the HourStart that
@@ -1663,7 +1664,7 @@ ClearSaveLog:
 
                 ' The result of the clean-up is not checked and does not affect blnSuccess. The
                 ' action is always shown as a success.
-                Await mlLog.DeleteHoursAsync(deleteHoursParams, progress:=_ProgressWindow?.Progress)
+                Await mlLog.DeleteHoursAsync(deleteHoursParams, progress:=_ProgressWindow?.Progress, silent:=_CMDLineSilent)
                 If _ProgressWindow IsNot Nothing Then _ProgressWindow.Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Success
 
               End If

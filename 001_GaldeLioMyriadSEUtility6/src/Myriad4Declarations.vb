@@ -170,11 +170,11 @@ Module Myriad4Declarations
                             If (hsf And enLogItemFlags.qhsfHourEdited) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efHourEdited
                             If (hsf And enLogItemFlags.qhsfInstantTrack) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efFastStart
 
-                            ' A missing status reads as Bad. Only the exact value qstBad gives
-                            ' Bad. Every other value, including 0 or Bad combined with other bits,
-                            ' keeps the initial Good and adds the other bits.
+                            ' A missing status reads as Bad. A value with the qstBad bit starts
+                            ' from Bad, any other value, including 0, from Good, and the other bits
+                            ' are added to it.
                             Dim iStatus As enLogItemStatus = DatabaseMethods.SafeItem(Of enLogItemStatus)(smdr, "Itemstatus", enLogItemStatus.qstBad)
-                            .ItemStatus = LogItemStatusEnum.Good
+                            .ItemStatus = If((iStatus And enLogItemStatus.qstBad) <> 0, LogItemStatusEnum.Bad, LogItemStatusEnum.Good)
                             If iStatus = enLogItemStatus.qstBad Then
                                 .ItemStatus = LogItemStatusEnum.Bad
                             Else
