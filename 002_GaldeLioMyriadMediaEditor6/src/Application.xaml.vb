@@ -88,7 +88,7 @@ Partial Class Application
     ''' </summary>
     Function Login(silentMode As Boolean) As Boolean
 
-        ___BRDebug.EnterMethod()
+        Debug.EnterMethod()
 
         Dim user = New MyriadUser
 
@@ -102,7 +102,7 @@ Partial Class Application
 
             If loadedPreferences Is Nothing Then
                 Dim stringIn = "failed to Preferences.LoadUserPreferences"
-                ___BRDebug.ExitMethod(stringIn)
+                Debug.ExitMethod(stringIn)
                 Return False
             End If
 
@@ -128,7 +128,7 @@ Partial Class Application
         CurrentUser = user
 
         Dim stringOut = "Completed"
-        ___BRDebug.ExitMethod(stringOut)
+        Debug.ExitMethod(stringOut)
 
         Return True
 
@@ -161,7 +161,7 @@ Partial Class Application
             End Try
 
         Catch ex As Exception
-            ___BRDebug.ReportError("displaying the list of available commands", ex, False)
+            Debug.ReportError("displaying the list of available commands", ex, False)
         End Try
 
     End Sub
@@ -238,20 +238,20 @@ Partial Class Application
         Xceed.Wpf.Toolkit.Licenser.LicenseKey = "YOUR-XCEED-LICENSE-KEY"
 
         'The debug config is stored on the shared config
-        ___BRDebug.InitDebug(Environment.GetCommandLineArgs.ToList())
+        Debug.InitDebug(Environment.GetCommandLineArgs.ToList())
 
-        ___BRDebug.EnterMethod()
+        Debug.EnterMethod()
 
         Dim stringIn = "Setting library debug modes"
-        ___BRDebug.Append(stringIn)
+        Debug.Append(stringIn)
 
         'Set the debug modes for the component libraries
-        CommonShared.SetDebugMode(___BRDebug.SharedConfig)
-        CommonUIShared.SetDebugMode(___BRDebug.SharedConfig)
-        DirectoryShared.SetDebugMode(___BRDebug.SharedConfig)
-        MediaEngCoreUIShared.SetDebugMode(___BRDebug.SharedConfig)
-        DbCoreUIShared.SetDebugMode(___BRDebug.SharedConfig)
-        PlayoutCoreShared.SetDebugMode(___BRDebug.SharedConfig)
+        CommonShared.SetDebugMode(Debug.SharedConfig)
+        CommonUIShared.SetDebugMode(Debug.SharedConfig)
+        DirectoryShared.SetDebugMode(Debug.SharedConfig)
+        MediaEngCoreUIShared.SetDebugMode(Debug.SharedConfig)
+        DbCoreUIShared.SetDebugMode(Debug.SharedConfig)
+        PlayoutCoreShared.SetDebugMode(Debug.SharedConfig)
 
         'We are supplying a validation code so the Myriad application can not be started via a dreag and drop of the executable file
         'Applications should be started from icons / desktop links / validated database icons
@@ -304,7 +304,7 @@ Partial Class Application
         ' Set up the lists of available commands so they can be used for macro entry
         ScriptingHelper.CacheScriptObjectTypes(IO.Path.Combine(SharedSettings.FileLocations.Data, "commands_types.txt"))
 
-        ___BRDebug.ExitMethod()
+        Debug.ExitMethod()
 
     End Sub
 
@@ -315,7 +315,7 @@ Partial Class Application
 
         If ProfileName = "" Then
             MessageBox.Show("No Profile was supplied - please contact GaldeLio for more information", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-            ___BRDebug.ExitMethod("No profile supplied")
+            Debug.ExitMethod("No profile supplied")
             Return ExitCodesEnum.ParameterIssue
         End If
 
@@ -324,7 +324,7 @@ Partial Class Application
         ' A missing database ends startup with NoProfileDatabaseFound, not ParameterIssue.
         If databaseName = "" Then
             MessageBox.Show("No Database was supplied - please contact GaldeLio for more information", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-            ___BRDebug.ExitMethod("No DB supplied")
+            Debug.ExitMethod("No DB supplied")
             Return ExitCodesEnum.NoProfileDatabaseFound
         End If
 
@@ -336,7 +336,7 @@ Partial Class Application
         ' RemoteMediaNoFileName.
         If _EditMediaId = 0 Then
             MessageBox.Show("No MediaID was supplied - please contact GaldeLio for more information", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-            ___BRDebug.ExitMethod("No MediaID supplied")
+            Debug.ExitMethod("No MediaID supplied")
             Return ExitCodesEnum.RemoteMediaNoFileName
         End If
 
@@ -344,7 +344,7 @@ Partial Class Application
         ' not being found.
         If CreateDirectory(MyriadMediaEngineCore6.MediaEngCoreShared.GetMyriadLocalFilesDirectory(ProfileName), False) = False Then
             MessageBox.Show(String.Format("The Profile {0} could not be found - please contact GaldeLio for more information", ProfileName), GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-            ___BRDebug.ExitMethod("Profile failed to be created")
+            Debug.ExitMethod("Profile failed to be created")
             Return ExitCodesEnum.ParameterIssue
         End If
 
@@ -354,7 +354,7 @@ Partial Class Application
         ' continue.
         If loadSuccess = SharedSettings.LoadSettingsResultEnum.NotFound Or loadSuccess = SharedSettings.LoadSettingsResultEnum.Failed Then
             MessageBox.Show("There is a problem with your Settings, please run the main Myriad Playout application to review the settings.", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-            ___BRDebug.ExitMethod("failed to SharedSettings.LoadProfile")
+            Debug.ExitMethod("failed to SharedSettings.LoadProfile")
             Return ExitCodesEnum.ProfileDatabaseProblem
         End If
 
@@ -363,7 +363,7 @@ Partial Class Application
         ' before returning the exit code.
         If PlayoutSettings.LoadProfile(ProfileName) = False Then
 
-            ___BRDebug.ExitMethod("failed to load Playout settings")
+            Debug.ExitMethod("failed to load Playout settings")
             Return ExitCodesEnum.PlayoutSettingsProblem
         End If
 
@@ -383,7 +383,7 @@ Partial Class Application
         Try
             InitialiseSmxLibrary()    'Initialise the Smooth Stream audio player 
         Catch ex As Exception
-            ___BRDebug.ReportError("initialising the SmoothStream audio playback system - this can happen if the Windows Media Foundation System is not installed correctly", ex, False)
+            Debug.ReportError("initialising the SmoothStream audio playback system - this can happen if the Windows Media Foundation System is not installed correctly", ex, False)
         End Try
 
         Dim appProductInfo As New ProductInfo("NoLicense", "NOPSQUID", MYRIAD_DIRECTORY_APPNAME, MYRIADPLAYOUT_PRODUCT_ID)
@@ -408,13 +408,13 @@ Partial Class Application
             ' DirectoryDatabase is assigned only after a successful open, so it stays Nothing
             ' on failure.
             If Await directoryDb.OpenDefaultDatabaseAsync(True) = False Then
-                ___BRDebug.ExitMethod("failed to open Directory Database")
+                Debug.ExitMethod("failed to open Directory Database")
                 Return ExitCodesEnum.DirectoryStartupProblem
             End If
 
         Catch ex As Exception
-            ___BRDebug.ReportError("Opening the Directory Database", ex, False)
-            ___BRDebug.ExitMethod("failed to open Directory Database")
+            Debug.ReportError("Opening the Directory Database", ex, False)
+            Debug.ExitMethod("failed to open Directory Database")
             Return ExitCodesEnum.DirectoryStartupProblem
         End Try
 
@@ -429,7 +429,7 @@ Partial Class Application
 
         'Now open the database
         If Await MyriadDatabase.OpenDatabaseAsync(databaseName, _SharedSettings.FileLocations.SqlConnectionSettings.ConnectionString, New OpenDatabaseParams(False)) = False Then
-            ___BRDebug.ExitMethod("Failed to Open the Myriad Database")
+            Debug.ExitMethod("Failed to Open the Myriad Database")
             Return ExitCodesEnum.ProblemWithDatabaseOpenClose
         End If
 
@@ -441,7 +441,7 @@ Partial Class Application
         ' location id is not set.
         If registerReturn.Result = False Then
             MessageBox.Show(String.Format("{0}", registerReturn.FailOrExceptionMessage), GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-            ___BRDebug.ExitMethod("Failed to Open the Myriad Database")
+            Debug.ExitMethod("Failed to Open the Myriad Database")
             Return ExitCodesEnum.CantIdentifyThisLocation
         End If
         _SharedSettings.LocationId = registerReturn.Result

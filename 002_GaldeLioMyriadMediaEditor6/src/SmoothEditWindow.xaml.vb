@@ -1,3 +1,4 @@
+Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.SmoothStream6
@@ -54,7 +55,7 @@ Partial Class SmoothEditWindow
         Dim media = My.Application.MyriadDatabase.Media
         Dim item = media.ReadItem(mediaId, False)
         If item Is Nothing Then
-            ___BRDebug.ReportError($"opening media item {mediaId}", "there is no such item", False)
+            Debug.ReportError($"opening media item {mediaId}", "there is no such item", False)
             Return
         End If
         Title = $"Media Editor - {mediaId}: {item.ItemTitle}"
@@ -63,7 +64,7 @@ Partial Class SmoothEditWindow
         Try
             _Audio = Await Task.Run(Function() SmoothEditAudio.Load(audioFile))
         Catch ex As Exception
-            ___BRDebug.ReportError($"reading the audio '{audioFile}'", ex, False)
+            Debug.ReportError($"reading the audio '{audioFile}'", ex, False)
         End Try
         ShowAudio()
     End Function
@@ -83,7 +84,7 @@ Partial Class SmoothEditWindow
         Try
             transform(_Audio)
         Catch ex As Exception
-            ___BRDebug.ReportError("changing the audio", ex, False)
+            Debug.ReportError("changing the audio", ex, False)
         End Try
         ShowAudio()
     End Sub
@@ -156,7 +157,7 @@ Partial Class SmoothEditWindow
         Try
             _Audio.Save(My.Application.MyriadDatabase.Media.ReadItemLocation(_MediaId, DataLocations.LocationTypeEnum.Full, False))
         Catch ex As Exception
-            ___BRDebug.ReportError($"saving the audio of media item {_MediaId}", ex, False)
+            Debug.ReportError($"saving the audio of media item {_MediaId}", ex, False)
         End Try
     End Sub
 
