@@ -101,8 +101,7 @@ Partial Class Application
             Dim loadedPreferences As Preferences = Preferences.LoadUserPreferences(.LoginName, _SharedSettings.FileLocations.Data + "\Users", False)
 
             If loadedPreferences Is Nothing Then
-                Dim stringIn = "failed to Preferences.LoadUserPreferences"
-                Debug.ExitMethod(stringIn)
+                Debug.ExitMethod("failed to Preferences.LoadUserPreferences")
                 Return False
             End If
 
@@ -127,8 +126,7 @@ Partial Class Application
 
         CurrentUser = user
 
-        Dim stringOut = "Completed"
-        Debug.ExitMethod(stringOut)
+        Debug.ExitMethod("Completed")
 
         Return True
 
@@ -242,8 +240,7 @@ Partial Class Application
 
         Debug.EnterMethod()
 
-        Dim stringIn = "Setting library debug modes"
-        Debug.Append(stringIn)
+        Debug.Append("Setting library debug modes")
 
         'Set the debug modes for the component libraries
         CommonShared.SetDebugMode(Debug.SharedConfig)
@@ -273,7 +270,7 @@ Partial Class Application
         ' no MainWindow exists until the edit window is assigned further down.
         Dim exitCode = Await StartApplicationAsync
         If exitCode <> ExitCodesEnum.NoError Then
-            Shutdown(CInt(exitCode))
+            Shutdown(exitCode)
             Return
         End If
 
@@ -440,7 +437,7 @@ Partial Class Application
         ' On failure, the message returned by the registration is shown as is, and the
         ' location id is not set.
         If registerReturn.Result = False Then
-            MessageBox.Show(String.Format("{0}", registerReturn.FailOrExceptionMessage), GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
+            MessageBox.Show(registerReturn.FailOrExceptionMessage, GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
             Debug.ExitMethod("Failed to Open the Myriad Database")
             Return ExitCodesEnum.CantIdentifyThisLocation
         End If
@@ -456,8 +453,7 @@ Partial Class Application
     Friend ReadOnly Property Info As ApplicationServices.AssemblyInfo
         <DebuggerHidden()>
         Get
-            Dim ___assembly = Reflection.Assembly.GetExecutingAssembly()
-            Return New ApplicationServices.AssemblyInfo(___assembly)
+            Return New ApplicationServices.AssemblyInfo(Reflection.Assembly.GetExecutingAssembly())
         End Get
     End Property
 

@@ -41,14 +41,14 @@ Partial Class SmoothEditSettingsWindow
         _OtherMediaDevices.Clear()
         ' With no settings, no rows are shown, and OK then writes nothing.
         If _MediaDevices Is Nothing Then Exit Sub
-        Dim pdi As New List(Of PlayerDeviceInfo)
+        Dim recordingDevices As New List(Of PlayerDeviceInfo)
         For Each sdi In Smx6.SmxDeviceEnumerator.CaptureDevices
-            pdi.Add(New PlayerDeviceInfo(MediaDeviceTypeEnum.Play, sdi, 0, sdi.Name, sdi.WaveDeviceId))
+            recordingDevices.Add(New PlayerDeviceInfo(MediaDeviceTypeEnum.Play, sdi, 0, sdi.Name, sdi.WaveDeviceId))
         Next
-        Dim sdi2 As New Smx6.SmxDeviceInfo("", "Default recording device", Smx6.Smx.DeviceTypeEnum.Capture, 1, -1, -1)
+        Dim defaultDevice As New Smx6.SmxDeviceInfo("", "Default recording device", Smx6.Smx.DeviceTypeEnum.Capture, 1, -1, -1)
         ' The default entry goes at index 0 so it is listed first, with wave id -1 rather than a
         ' real device.
-        pdi.Insert(0, New PlayerDeviceInfo(MediaDeviceTypeEnum.Play, sdi2, 0, sdi2.Name, -1))
+        recordingDevices.Insert(0, New PlayerDeviceInfo(MediaDeviceTypeEnum.Play, defaultDevice, 0, defaultDevice.Name, -1))
         ' The Edit row offers playback devices from the constructor. The Record row below offers
         ' capture devices.
         _OtherMediaDevices.Add(New OtherMediaDevice(OtherMediaDevice.OtherDeviceTypeEnum.Edit) _
@@ -56,7 +56,7 @@ Partial Class SmoothEditSettingsWindow
                                    .AllowedAudioDevices = AllowedAudioDevices})
         _OtherMediaDevices.Add(New OtherMediaDevice(OtherMediaDevice.OtherDeviceTypeEnum.Record) _
                                    With {.Caption = "Recording Audio Device", .DeviceUid = _MediaDevices.RecordAudioUid,
-                                   .AllowedAudioDevices = pdi})
+                                   .AllowedAudioDevices = recordingDevices})
     End Sub
 
     Sub New(mediaDevices As MediaDevicesSettings)
@@ -64,10 +64,10 @@ Partial Class SmoothEditSettingsWindow
         ' This call is required by the designer.
         InitializeComponent()
 
-        Dim sdi1 = SmoothStreamMethods.GetAllPlaybackDevices(MediaDeviceTypeEnum.Play)
-        Dim sdi2 As New Smx6.SmxDeviceInfo("", "Default playback device", Smx6.Smx.DeviceTypeEnum.Play, 1, -1, -1)
-        sdi1.Insert(0, New PlayerDeviceInfo(MediaDeviceTypeEnum.Play, sdi2, 0, sdi2.Name, -1))
-        AllowedAudioDevices = sdi1
+        Dim playbackDevices = SmoothStreamMethods.GetAllPlaybackDevices(MediaDeviceTypeEnum.Play)
+        Dim defaultDevice As New Smx6.SmxDeviceInfo("", "Default playback device", Smx6.Smx.DeviceTypeEnum.Play, 1, -1, -1)
+        playbackDevices.Insert(0, New PlayerDeviceInfo(MediaDeviceTypeEnum.Play, defaultDevice, 0, defaultDevice.Name, -1))
+        AllowedAudioDevices = playbackDevices
 
         _MediaDevices = mediaDevices
         ' This must follow the two assignments above. The Edit row takes the list held in
