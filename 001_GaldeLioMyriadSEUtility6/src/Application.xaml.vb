@@ -31,8 +31,8 @@ Friend Class Application
 
     End If
 
-    Dim screenGridId = CInt((Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True))))
-    If screenGridId = 0 Then
+    Dim mediaId = CInt(Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True)))
+    If mediaId = 0 Then
 
       If _ProgressWindow IsNot Nothing Then _ProgressWindow.Topmost = False
       MessageBox.Show("No Media ID was specified to Export, " &
@@ -43,19 +43,19 @@ Friend Class Application
 
     End If
 
-    If Not _MyriadDatabase.Media.IsMediaIdValid(screenGridId) Then
+    If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
 
       If _ProgressWindow IsNot Nothing Then _ProgressWindow.Topmost = False
       MessageBox.Show(String.Format("The Media ID ({0}) was not valid, " &
-                                    "please contact GaldeLio for more information", screenGridId.ToString()),
+                                    "please contact GaldeLio for more information", mediaId.ToString()),
                       GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-      ExitMethod("invalid media id specified " & screenGridId.ToString())
+      ExitMethod("invalid media id specified " & mediaId.ToString())
       Return ExitCodesEnum.ExportMediaFile_Invalid_Media_ID
 
     End If
 
     ' The progress argument is Nothing when there is no progress window.
-    Dim result = _MyriadDatabase.Media.ExportMediaFile(screenGridId, strFileName,
+    Dim result = _MyriadDatabase.Media.ExportMediaFile(mediaId, strFileName,
                                                        exportFileParams:=New MyriadMedia.ExportFileParams() With
                                                        {
                                                          .Progress = _ProgressWindow?.Progress
@@ -262,8 +262,8 @@ Friend Class Application
     End If
 
     ' Val gives 0 for a missing or non-numeric /mediaId, so both cases are rejected here.
-    Dim screenGridId = CInt((Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True))))
-    If screenGridId = 0 Then
+    Dim mediaId = CInt(Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True)))
+    If mediaId = 0 Then
 
       If _ProgressWindow IsNot Nothing Then _ProgressWindow.Topmost = False
       MessageBox.Show("No Media ID was specified to import into, " &
@@ -274,13 +274,13 @@ Friend Class Application
 
     End If
 
-    If Not _MyriadDatabase.Media.IsMediaIdValid(screenGridId) Then
+    If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
 
       If _ProgressWindow IsNot Nothing Then _ProgressWindow.Topmost = False
       MessageBox.Show(String.Format("The Media ID ({0}) was not valid, " &
-                                    "please contact GaldeLio for more information", screenGridId.ToString()),
+                                    "please contact GaldeLio for more information", mediaId.ToString()),
                       GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-      ExitMethod("invalid media id specified " & screenGridId.ToString())
+      ExitMethod("invalid media id specified " & mediaId.ToString())
       Return ExitCodesEnum.ImportMediaFile_Invalid_Media_ID
 
     End If
@@ -315,12 +315,12 @@ Friend Class Application
       'Check to see if the Media record already exists, if it does then it will just be updated
       '================================================================================
 
-      Dim readItemStatusResult = Await .Media.ReadItemStatusAsync(screenGridId, _CMDLineSilent)
+      Dim readItemStatusResult = Await .Media.ReadItemStatusAsync(mediaId, _CMDLineSilent)
       ' A current item that is not deleted is removed first, so the import replaces it. If that
       ' delete fails, no import is attempted.
       If readItemStatusResult IsNot Nothing AndAlso (readItemStatusResult.ItemStatus And MediaStatusFlags.Deleted) = 0 Then
 
-        Dim deleteResult = Await .Media.DeleteItemAsync(screenGridId, silent:=_CMDLineSilent)
+        Dim deleteResult = Await .Media.DeleteItemAsync(mediaId, silent:=_CMDLineSilent)
         If Not deleteResult Then
 
           ExitMethod("Failed to delete existing item")
@@ -330,7 +330,7 @@ Friend Class Application
 
       End If
 
-      Dim importResult = Await .Media.ImportMediaFileAsync(screenGridId, strFileName, importParams,
+      Dim importResult = Await .Media.ImportMediaFileAsync(mediaId, strFileName, importParams,
                                                            _CMDLineSilent)
       blnSuccess = importResult.Success
       ' The preview's result is ignored. The exit code reflects only the import.
@@ -338,7 +338,7 @@ Friend Class Application
          Environment.CommandLine.IndexOf("/CreateMediaPreview", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
 
         ' The preview step also reads /PreviewFormat and /force from the command line.
-        CreateMediaPreviewFile(screenGridId)
+        CreateMediaPreviewFile(mediaId)
 
       End If
 
@@ -407,8 +407,8 @@ Friend Class Application
 
     End If
 
-    Dim screenGridId = CInt((Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True))))
-    If screenGridId = 0 Then
+    Dim mediaId = CInt(Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True)))
+    If mediaId = 0 Then
 
       If _ProgressWindow IsNot Nothing Then _ProgressWindow.Topmost = False
       MessageBox.Show("No Media ID was specified to import into, " &
@@ -419,13 +419,13 @@ Friend Class Application
 
     End If
 
-    If Not _MyriadDatabase.Media.IsMediaIdValid(screenGridId) Then
+    If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
 
       If _ProgressWindow IsNot Nothing Then _ProgressWindow.Topmost = False
       MessageBox.Show(String.Format("The Media ID ({0}) was not valid, " &
-                                    "please contact GaldeLio for more information", screenGridId.ToString()),
+                                    "please contact GaldeLio for more information", mediaId.ToString()),
                       GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-      ExitMethod("invalid media id specified " & screenGridId.ToString())
+      ExitMethod("invalid media id specified " & mediaId.ToString())
       Return ExitCodesEnum.ImportMediaFile_Invalid_Media_ID
 
     End If
@@ -440,12 +440,12 @@ Friend Class Application
       'Check to see if the Media record already exists, if it does then it will just be updated
       '================================================================================
 
-      Dim readItemStatusResult = Await .Media.ReadItemStatusAsync(screenGridId, silent:=_CMDLineSilent)
+      Dim readItemStatusResult = Await .Media.ReadItemStatusAsync(mediaId, silent:=_CMDLineSilent)
       ' A current item that is not deleted is removed before the import. A failed delete ends the
       ' action without importing.
       If readItemStatusResult IsNot Nothing AndAlso (readItemStatusResult.ItemStatus And MediaStatusFlags.Deleted) = 0 Then
 
-        Dim deleteResult = Await .Media.DeleteItemAsync(screenGridId, silent:=_CMDLineSilent)
+        Dim deleteResult = Await .Media.DeleteItemAsync(mediaId, silent:=_CMDLineSilent)
         If Not deleteResult Then
 
           ExitMethod("Failed to delete existing item")
@@ -455,7 +455,7 @@ Friend Class Application
 
       End If
 
-      Dim importResult = Await .Media.ImportTransportFileAsync(screenGridId, strFileName, importParams, _CMDLineSilent)
+      Dim importResult = Await .Media.ImportTransportFileAsync(mediaId, strFileName, importParams, _CMDLineSilent)
 
       If importResult.Success Then
 
@@ -619,13 +619,13 @@ Friend Class Application
     Dim mdSharedParams = String.Format("selectedProfileName={0}", strProfileName)
     Debug.Append(mdSharedParams)
     _SharedSettings = New SharedSettings()
-    Dim strLoad = _SharedSettings.LoadProfile(strProfileName, True,
+    Dim loadResult = _SharedSettings.LoadProfile(strProfileName, True,
       If(_CMDLineSilent, SharedSettings.LoadProfileReportingLevelFlags.None,
          SharedSettings.LoadProfileReportingLevelFlags.All))
     'v6.0.19263.1634 Always check the logon status and ensure database load is correct
     'v6.1.19301.1205 Make sure the Sql Connection information is set correctly
-    If strLoad <> SharedSettings.LoadSettingsResultEnum.Success AndAlso
-       strLoad <> SharedSettings.LoadSettingsResultEnum.Restart Then
+    If loadResult <> SharedSettings.LoadSettingsResultEnum.Success AndAlso
+       loadResult <> SharedSettings.LoadSettingsResultEnum.Restart Then
 
       If _ProgressWindow IsNot Nothing Then
 
@@ -1112,7 +1112,7 @@ LogExit:
     'Read the Log items to import
     '=============================
 
-    Using sqlcnnArtistInfo As New SqlClient.SqlConnection
+    Using sqlcnnSourceDatabase As New SqlClient.SqlConnection
 
       Dim strConnectionString = DatabaseMethods.SanitiseConnectionString(
         _SharedSettings.FileLocations.SqlConnectionSettings.ConnectionString)
@@ -1120,11 +1120,11 @@ LogExit:
       ' /Database4, not /Database.
       strConnectionString = strConnectionString & "Initial Catalog=" & strSourceDatabase & ";"
 
-      sqlcnnArtistInfo.ConnectionString = strConnectionString
+      sqlcnnSourceDatabase.ConnectionString = strConnectionString
 
       Try
 
-        sqlcnnArtistInfo.Open()
+        sqlcnnSourceDatabase.Open()
 
       Catch ex As Exception
 
@@ -1266,7 +1266,7 @@ LogExit:
 
             ' The requested range is read in UTC from the /Database4 catalog, not from the
             ' /Database station database.
-            Dim liLogItems = Myriad4Declarations.ReadLogItemsFromv4Database(sqlcnnArtistInfo,
+            Dim liLogItems = Myriad4Declarations.ReadLogItemsFromv4Database(sqlcnnSourceDatabase,
                                                                             dtStartDate.ToUniversalTime(),
                                                                             dtEndDate.ToUniversalTime(), _CMDLineSilent)
             ' Nothing means the read failed, and the action ends. An empty list is valid and
@@ -2118,9 +2118,9 @@ AllStationsComplete:
     'v4.5.2.17062.956 Specify extra files to be exported alongside the primary Media file
     Dim strExtrafiles = GetStringSection2(Environment.CommandLine, "/extraFiles", "=", False, " ", True)
     ' Validation failures here return the preview and media export exit codes.
-    Dim screenGridId = CInt(Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True)))
+    Dim mediaId = CInt(Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True)))
 
-    If screenGridId = 0 Then
+    If mediaId = 0 Then
 
       If _ProgressWindow IsNot Nothing Then _ProgressWindow.Topmost = False
       MessageBox.Show("No Media ID was specified to Export into, " &
@@ -2131,13 +2131,13 @@ AllStationsComplete:
 
     End If
 
-    If Not _MyriadDatabase.Media.IsMediaIdValid(screenGridId) Then
+    If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
 
       If _ProgressWindow IsNot Nothing Then _ProgressWindow.Topmost = False
       MessageBox.Show(String.Format("The Media ID ({0}) was not valid, " &
-                                    "please contact GaldeLio for more information", screenGridId.ToString()),
+                                    "please contact GaldeLio for more information", mediaId.ToString()),
                       GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-      ExitMethod("invalid media id specified " & screenGridId.ToString())
+      ExitMethod("invalid media id specified " & mediaId.ToString())
       Return ExitCodesEnum.ExportMediaFile_Invalid_Media_ID
 
     End If
@@ -2154,7 +2154,7 @@ AllStationsComplete:
 
       End With
 
-      Dim result = Await .Media.ExportTransportFileAsync(screenGridId, strFileName,
+      Dim result = Await .Media.ExportTransportFileAsync(mediaId, strFileName,
                                                          exportFileParams, silent:=_CMDLineSilent)
 
       Dim strExit As String
