@@ -60,18 +60,15 @@ Friend Class Application
                                                        {
                                                          .Progress = _ProgressWindow?.Progress
                                                        }, silent:=_CMDLineSilent)
-    Dim strExit As String
 
     If result Then
 
-      strExit = "Success"
-      ExitMethod(strExit)
+      ExitMethod("Success")
       Return ExitCodesEnum.Success
 
     End If
 
-    strExit = "Failed"
-    ExitMethod(strExit)
+    ExitMethod("Failed")
     Return ExitCodesEnum.ExportMediaFile_Failed
 
   End Function
@@ -478,10 +475,8 @@ Friend Class Application
     Xceed.Wpf.Toolkit.Licenser.LicenseKey = "<XCEED-LICENSE-KEY>"
     Dim stpwTime As Stopwatch = Stopwatch.StartNew()
 
-    Dim strCommandLine = Environment.GetCommandLineArgs.ToList()
-
     'Init the Debug.vb Functionality in the Common6.DLL (BRDebug Object)
-    GaldeLio.Common6.Debug.InitDebug(strCommandLine)
+    GaldeLio.Common6.Debug.InitDebug(Environment.GetCommandLineArgs.ToList())
     GaldeLio.Common6.Debug.EnterMethod()
 
     'Setup anything in the common libraries
@@ -616,8 +611,7 @@ Friend Class Application
     ' Profile1 is used when no /Profile is given.
     If strProfileName = "" Then strProfileName = "Profile1"
 
-    Dim mdSharedParams = String.Format("selectedProfileName={0}", strProfileName)
-    Debug.Append(mdSharedParams)
+    Debug.Append(String.Format("selectedProfileName={0}", strProfileName))
     _SharedSettings = New SharedSettings()
     Dim loadResult = _SharedSettings.LoadProfile(strProfileName, True,
       If(_CMDLineSilent, SharedSettings.LoadProfileReportingLevelFlags.None,
@@ -635,8 +629,7 @@ Friend Class Application
       End If
       MessageBox.Show(String.Format("The Shared Settings could not be loaded for the profile '{0}'", strProfileName),
                       GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-      mdSharedParams = "failed to SharedSettings.LoadProfile"
-      Debug.ExitMethod(mdSharedParams)
+      Debug.ExitMethod("failed to SharedSettings.LoadProfile")
       Shutdown(ExitCodesEnum.Application_failed_to_load_shared_settings)
       Return
 
@@ -670,8 +663,7 @@ Friend Class Application
       'v2.14.16162.1421 Removed "silent" Parameter
       If Not Await directoryDb.OpenDefaultDatabaseAsync(True, _CMDLineSilent) Then
 
-        mdSharedParams = "failed to open Directory Database"
-        Debug.ExitMethod(mdSharedParams)
+        Debug.ExitMethod("failed to open Directory Database")
         Shutdown(ExitCodesEnum.Application_failed_to_open_directory_database)
         Return
 
@@ -680,8 +672,7 @@ Friend Class Application
     Catch ex As Exception
 
       ReportError("Opening the Directory Database", ex, _CMDLineSilent)
-      mdSharedParams = "failed to open Directory Database"
-      Debug.ExitMethod(mdSharedParams)
+      Debug.ExitMethod("failed to open Directory Database")
       Shutdown(ExitCodesEnum.Application_failed_to_open_directory_database)
       Return
 
@@ -704,8 +695,7 @@ Friend Class Application
       MessageBox.Show("The database was not specified, " &
                       "please contact GaldeLio for more information",
                       GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-      mdSharedParams = "No database specified"
-      Debug.ExitMethod(mdSharedParams)
+      Debug.ExitMethod("No database specified")
       Shutdown(ExitCodesEnum.Application_No_database_specified)
       Return
 
@@ -729,8 +719,7 @@ Friend Class Application
         MessageBox.Show(String.Format("The database '{0}' could not be found, " &
                                       "please contact GaldeLio for more information", strDatabase),
                         GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-        mdSharedParams = "No station database specified"
-        Debug.ExitMethod(mdSharedParams)
+        Debug.ExitMethod("No station database specified")
         Shutdown(ExitCodesEnum.Application_Station_database_not_found)
         Return
 
@@ -743,9 +732,7 @@ Friend Class Application
         _ProgressWindow.Progress.CurrentActionCaption = "Opening Database"
 
       End If
-      mdSharedParams = String.Format("Opening Station database '{0}'", strDatabase)
-
-      Debug.Append(mdSharedParams)
+      Debug.Append(String.Format("Opening Station database '{0}'", strDatabase))
       ' The station database is given the directory database. Its LogActionEvent is forwarded to
       ' the directory through the handler above.
       _MyriadDatabase = New MyriadDatabase(Nothing,
@@ -769,8 +756,7 @@ Friend Class Application
           MessageBox.Show(String.Format("The database '{0}' could not be opened, " &
                                         "please contact GaldeLio for more information", strDatabase),
                           GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-          mdSharedParams = "Failed to Open the Myriad Station Database"
-          Debug.ExitMethod(mdSharedParams)
+          Debug.ExitMethod("Failed to Open the Myriad Station Database")
           Shutdown(ExitCodesEnum.Application_failed_to_open_station_database)
           Return
 
@@ -1328,7 +1314,7 @@ LogExit:
                       If iaResult?.FailOrExceptionMessage() > "" Then
 
                         If Not _CMDLineSilent Then MessageBox.Show(
-                          $"{iaResult.ToString()}", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
+                          iaResult.ToString(), GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
 
                       Else
 
@@ -1382,7 +1368,7 @@ LogExit:
                               If liThisLogItem.ItemTitle.Equals("Repeated hour due to the clocks going back", StringComparison.InvariantCultureIgnoreCase) Then
 
                                 ' liTempLog is only set when the note is found. Without the note
-                                ' it stays Nothing, and the later occurrence is filled at 1406
+                                ' it stays Nothing, and the later occurrence is filled further down
                                 ' with an empty placeholder hour instead.
                                 liTempLog = New LogItems
 
@@ -1880,7 +1866,7 @@ ClearSaveLog:
           Dim mlChildLog = .GetSharedPlayoutLog(siThisStation.StationId, _CMDLineSilent)
           If mlChildLog Is Nothing Then Continue For
 
-          Dim mergeChildLogResult = Await mlChildLog.MergeAdvertLogAsync(
+          Await mlChildLog.MergeAdvertLogAsync(
             New MyriadLog.MergeAdvertLogsParams(dateStartSequence, dateStopSequence, False),
             MyriadLog.ImportLogReportingEnum.None, _ProgressWindow?.Progress)
 
@@ -2072,7 +2058,7 @@ AllStationsComplete:
             Dim mlChildLog = .GetSharedPlayoutLog(siThisStation.StationId, _CMDLineSilent)
             If mlChildLog Is Nothing Then Continue For
 
-            Dim removeChildAdvertsResult = Await mlChildLog.RemoveAdvertsAsync(
+            Await mlChildLog.RemoveAdvertsAsync(
               New MyriadLog.RemoveAdvertsParams(dateStartSequence, dateStopSequence),
               _ProgressWindow?.Progress.Actions.FirstOrDefault(), _CMDLineSilent)
 
@@ -2157,17 +2143,14 @@ AllStationsComplete:
       Dim result = Await .Media.ExportTransportFileAsync(mediaId, strFileName,
                                                          exportFileParams, silent:=_CMDLineSilent)
 
-      Dim strExit As String
       If result Then
 
-        strExit = "Success"
-        ExitMethod(strExit)
+        ExitMethod("Success")
         Return ExitCodesEnum.Success
 
       Else
 
-        strExit = "Failed"
-        ExitMethod(strExit)
+        ExitMethod("Failed")
         Return ExitCodesEnum.ExportMediaFile_Failed
 
       End If
