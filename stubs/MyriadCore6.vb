@@ -192,8 +192,6 @@ Namespace GaldeLio.MyriadCore6
     Public Class LogItem
 
         Public Class EndTrigger
-            Public Sub New()
-            End Sub
             Public Sub New(state As HardCoreClient6.HardwareLineStateEnum, lineNumber As Integer)
                 Me.State = state
                 Me.LineNumber = lineNumber

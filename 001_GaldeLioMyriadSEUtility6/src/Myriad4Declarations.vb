@@ -104,13 +104,13 @@ Module Myriad4Declarations
         sq = "SELECT * FROM [Log] WHERE [ScheduledHour]>=@StartScheduledHour AND [ScheduledHour]<=@EndScheduledHour ORDER BY Reference ASC;"
         Using sm As New SqlCommand(sq, cn)
             ' day start filter...
-            Dim lsd As DateTime = startDateUtc.ToLocalTime
-            Dim ied As DateTime = endDateUtc.ToLocalTime
+            Dim localStart As DateTime = startDateUtc.ToLocalTime
+            Dim localEnd As DateTime = endDateUtc.ToLocalTime
             ' ScheduledHour holds local time packed as Y*1000000+M*10000+D*100+H. For example,
             ' month 3, day 5, hour 14 packs to the year digits followed by 030514. This is why the
             ' UTC bounds are converted to local time first.
-            sm.Parameters.AddWithValue("StartScheduledHour", lsd.Year * 1000000 + lsd.Month * 10000 + lsd.Day * 100 + lsd.Hour)
-            sm.Parameters.AddWithValue("EndScheduledHour", ied.Year * 1000000 + ied.Month * 10000 + ied.Day * 100 + ied.Hour)
+            sm.Parameters.AddWithValue("StartScheduledHour", localStart.Year * 1000000 + localStart.Month * 10000 + localStart.Day * 100 + localStart.Hour)
+            sm.Parameters.AddWithValue("EndScheduledHour", localEnd.Year * 1000000 + localEnd.Month * 10000 + localEnd.Day * 100 + localEnd.Hour)
             Try
                 Using smdr As SqlDataReader = DatabaseMethods.ExecuteReaderRetry(sm, 5, 250)
                     ' A missing reader gives Nothing. An empty range gives an empty LogItems
@@ -153,22 +153,22 @@ Module Myriad4Declarations
                             ' Int drops any fraction of the day. The time of day comes only from
                             ' ReferenceTime in seconds. For example, Reference 5 becomes OA date
                             ' 36530, and ReferenceTime 3600 puts it at 01:00 that day.
-                            Dim themTimed As DateTime = DateTime.FromOADate(Int(DatabaseMethods.SafeItem(Of Double)(smdr, "Reference", 0) + LOG_DATE_BASE))
-                            themTimed = themTimed.AddSeconds(DatabaseMethods.SafeItem(Of Single)(smdr, "ReferenceTime", 0))
-                            .ReferenceDateTimeUtc = DateTime.SpecifyKind(themTimed, DateTimeKind.Local).ToUniversalTime
+                            Dim referenceTime As DateTime = DateTime.FromOADate(Int(DatabaseMethods.SafeItem(Of Double)(smdr, "Reference", 0) + LOG_DATE_BASE))
+                            referenceTime = referenceTime.AddSeconds(DatabaseMethods.SafeItem(Of Single)(smdr, "ReferenceTime", 0))
+                            .ReferenceDateTimeUtc = DateTime.SpecifyKind(referenceTime, DateTimeKind.Local).ToUniversalTime
                             '' new properties...
-                            Dim hsf As enLogItemFlags = DatabaseMethods.SafeItem(Of Integer)(smdr, "ItemFlags", 0)
+                            Dim v4Flags As enLogItemFlags = DatabaseMethods.SafeItem(Of Integer)(smdr, "ItemFlags", 0)
                             ' Each known old bit is ORed onto the new flags one at a time. Old bit
                             ' positions do not line up with the new ones, so a single cast would
                             ' be wrong.
-                            If (hsf And enLogItemFlags.qfLocked) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efLocked
-                            If (hsf And enLogItemFlags.qfNotDroppable) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efNotDroppable
-                            If (hsf And enLogItemFlags.qfNotFadeable) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efNotFadeable
-                            If (hsf And enLogItemFlags.qfAutoFilled) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efAutoEnded
-                            If (hsf And enLogItemFlags.qhsfSongsScheduled) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efSongsScheduled
-                            If (hsf And enLogItemFlags.qhsfAdvertsScheduled) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efAdvertsScheduled
-                            If (hsf And enLogItemFlags.qhsfHourEdited) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efHourEdited
-                            If (hsf And enLogItemFlags.qhsfInstantTrack) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efFastStart
+                            If (v4Flags And enLogItemFlags.qfLocked) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efLocked
+                            If (v4Flags And enLogItemFlags.qfNotDroppable) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efNotDroppable
+                            If (v4Flags And enLogItemFlags.qfNotFadeable) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efNotFadeable
+                            If (v4Flags And enLogItemFlags.qfAutoFilled) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efAutoEnded
+                            If (v4Flags And enLogItemFlags.qhsfSongsScheduled) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efSongsScheduled
+                            If (v4Flags And enLogItemFlags.qhsfAdvertsScheduled) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efAdvertsScheduled
+                            If (v4Flags And enLogItemFlags.qhsfHourEdited) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efHourEdited
+                            If (v4Flags And enLogItemFlags.qhsfInstantTrack) <> 0 Then .ItemFlags = .ItemFlags Or LogItemFlagsEnum.efFastStart
 
                             ' A missing status reads as Bad. A value with the qstBad bit starts
                             ' from Bad, any other value, including 0, from Good, and the other bits
@@ -182,15 +182,14 @@ Module Myriad4Declarations
                                 If (iStatus And enLogItemStatus.qstSoftDeleted) <> 0 Then .ItemStatus = .ItemStatus Or LogItemStatusEnum.SoftDeleted
                                 If (iStatus And enLogItemStatus.qstDropped) <> 0 Then .ItemStatus = .ItemStatus Or LogItemStatusEnum.Dropped
                             End If
-                            Dim plgnb As Integer = DatabaseMethods.SafeItem(Of Integer)(smdr, "PlayingLocation", 0)
-                            .PlayingLocation = plgnb
+                            .PlayingLocation = DatabaseMethods.SafeItem(Of Integer)(smdr, "PlayingLocation", 0)
                             '' media linking...
-                            Dim hdsf As String = DatabaseMethods.SafeItem(Of String)(smdr, "HDReference", "")
+                            Dim hdReference As String = DatabaseMethods.SafeItem(Of String)(smdr, "HDReference", "")
                             ' Val reads the leading number. A blank or non-numeric reference, or
                             ' 0, leaves MediaId and MediaItem unset. MediaItem can also stay
                             ' Nothing if the read finds no item.
-                            If (Val(hdsf) > 0) Then
-                                .MediaId = CInt(Val(hdsf))
+                            If (Val(hdReference) > 0) Then
+                                .MediaId = CInt(Val(hdReference))
                                 .MediaItem = My.Application.MyriadDatabase.Media.ReadItem(
                                              .MediaId, False)
                                 If .MediaItem IsNot Nothing Then
@@ -207,10 +206,9 @@ Module Myriad4Declarations
                             .ItemTitleId = DatabaseMethods.SafeItem(Of Integer)(smdr, "ItemTitleNumber", 0)
                             ' load up the artists...
                             For i As Integer = 1 To 3
-                                Dim ips As String = DatabaseMethods.SafeItem(Of String)(smdr, "ArtistName" & ToInvariantString(
+                                Dim artistName As String = DatabaseMethods.SafeItem(Of String)(smdr, "ArtistName" & ToInvariantString(
                                     i), "")
-                                Dim iid As Integer = 0
-                                .AddArtist(iid, ips)
+                                .AddArtist(0, artistName)
                             Next
                             ' This is read now but applied only after the type handling, once
                             ' MediaItem is known.
@@ -219,30 +217,30 @@ Module Myriad4Declarations
                             ' around it.
                             .ReferenceLength = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Integer)(smdr,
                                                 "ScheduledLength", 0))
-                            Dim avts As TimeSpan = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Single)(smdr,
+                            Dim fadeInStart As TimeSpan = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Single)(smdr,
                                                                                                 "FadeInStart", 0))
                             ' Fade-in points are made only when the start is above zero. A length
                             ' without a start is ignored. The end is start plus length, so 2.0 s
                             ' and 1.5 s give an end at 3.5 s.
-                            If avts > TimeSpan.Zero Then
+                            If fadeInStart > TimeSpan.Zero Then
                                 .VolumePoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.eFadeInStart,
-                                                                       avts, 0, MediaVolumePoint.PointTypeEnum.eFixedTime, False))
-                                Dim avte As TimeSpan = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Single)(smdr,
+                                                                       fadeInStart, 0, MediaVolumePoint.PointTypeEnum.eFixedTime, False))
+                                Dim fadeInLength As TimeSpan = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Single)(smdr,
                                                                                                 "FadeInLength", 0))
                                 .VolumePoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.eFadeInEnd,
-                                                                       avts + avte, 0, MediaVolumePoint.PointTypeEnum.eFixedTime, False))
+                                                                       fadeInStart + fadeInLength, 0, MediaVolumePoint.PointTypeEnum.eFixedTime, False))
                             End If
-                            Dim lvfeb As TimeSpan = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Single)(smdr,
+                            Dim earlyFadeStart As TimeSpan = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Single)(smdr,
                                                                             "EarlyFadeStart", 0))
                             ' Same rule as the fade-in: no points unless the start is above zero.
                             ' The end is start plus length.
-                            If (lvfeb > TimeSpan.Zero) Then
+                            If (earlyFadeStart > TimeSpan.Zero) Then
                                 .VolumePoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.eEarlyFadeStart,
-                                                                       lvfeb, 0, MediaVolumePoint.PointTypeEnum.eFixedTimeReverse, False))
-                                Dim lvfeo As TimeSpan = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Single)(smdr,
+                                                                       earlyFadeStart, 0, MediaVolumePoint.PointTypeEnum.eFixedTimeReverse, False))
+                                Dim earlyFadeLength As TimeSpan = TimeSpan.FromSeconds(DatabaseMethods.SafeItem(Of Single)(smdr,
                                                                                                 "EarlyFadeLength", 0))
                                 .VolumePoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.eEarlyFadeEnd,
-                                                        lvfeb + lvfeo, 0, MediaVolumePoint.PointTypeEnum.eFixedTimeReverse, False))
+                                                        earlyFadeStart + earlyFadeLength, 0, MediaVolumePoint.PointTypeEnum.eFixedTimeReverse, False))
                             End If
                             ' all this is done in a different way in v6!
                             For i As Integer = 1 To 6
@@ -342,7 +340,6 @@ Module Myriad4Declarations
                                 Dim hts As Integer = DatabaseMethods.SafeItem(Of Integer)(smdr, "HardwareEndTestState" & ToInvariantString(
                                                                 i), 0)
                                 If htn <> 0 Then
-                                    Dim leth As New LogItem.EndTrigger
                                     Dim lHardwareState As HardCoreClient6.HardwareLineStateEnum = HardCoreClient6.HardwareLineStateEnum.Off
                                     Select Case hts
                                         Case 0
@@ -361,31 +358,31 @@ Module Myriad4Declarations
                             .ExtSchedulerReference = DatabaseMethods.SafeItem(Of String)(smdr, "ExtSchedulerReference", "")
 
                             ' make up the item notes...
-                            Dim wsns As String = DatabaseMethods.SafeItem(Of String)(smdr, "StudioNotes", "")
+                            Dim studioNotes As String = DatabaseMethods.SafeItem(Of String)(smdr, "StudioNotes", "")
                             ' Comparing with "" is true for any non-empty string. A null or empty
                             ' value adds no note. The studio notes are also the voice link script
                             ' below.
-                            If wsns > "" Then .Notes.Add(New ItemNote(wsns, NoteType.NotesTypeEnum.StudioInstructions))
-                            Dim webn As String = DatabaseMethods.SafeItem(Of String)(smdr, "WebNotes", "")
-                            If webn > "" Then .Notes.Add(New ItemNote(webn, NoteType.NotesTypeEnum.Webinfo))
-                            Dim dabn As String = DatabaseMethods.SafeItem(Of String)(smdr, "DABNotes", "")
-                            If dabn > "" Then .Notes.Add(New ItemNote(dabn, NoteType.NotesTypeEnum.DabInfo))
+                            If studioNotes > "" Then .Notes.Add(New ItemNote(studioNotes, NoteType.NotesTypeEnum.StudioInstructions))
+                            Dim webNotes As String = DatabaseMethods.SafeItem(Of String)(smdr, "WebNotes", "")
+                            If webNotes > "" Then .Notes.Add(New ItemNote(webNotes, NoteType.NotesTypeEnum.Webinfo))
+                            Dim dabNotes As String = DatabaseMethods.SafeItem(Of String)(smdr, "DABNotes", "")
+                            If dabNotes > "" Then .Notes.Add(New ItemNote(dabNotes, NoteType.NotesTypeEnum.DabInfo))
 
                             .ItemNumber = DatabaseMethods.SafeItem(Of Integer)(smdr, "ItemNumber", 0)
                             ' PlayedDate gets no LOG_DATE_BASE offset, unlike Reference.
                             ' PlayedDateTime stays in local time and is not converted to UTC.
                             If DatabaseMethods.SafeItem(Of Boolean)(smdr, "Played", False) Then
-                                Dim wtime As DateTime = DateTime.FromOADate(DatabaseMethods.SafeItem(Of Integer)(smdr, "PlayedDate", 0))
-                                wtime = wtime.AddSeconds(DatabaseMethods.SafeItem(Of Single)(smdr, "PlayedTime", 0))
+                                Dim playedTime As DateTime = DateTime.FromOADate(DatabaseMethods.SafeItem(Of Integer)(smdr, "PlayedDate", 0))
+                                playedTime = playedTime.AddSeconds(DatabaseMethods.SafeItem(Of Single)(smdr, "PlayedTime", 0))
 
-                                .PlayedDateTime = DateTime.SpecifyKind(wtime, DateTimeKind.Local).ToLocalTime
+                                .PlayedDateTime = DateTime.SpecifyKind(playedTime, DateTimeKind.Local).ToLocalTime
                             End If
                             ' This Select works on the raw column value, so the media type
                             ' override does not affect it.
                             Select Case DatabaseMethods.SafeItem(Of enLogItemTypesEnum)(smdr, "ItemType", enLogItemTypesEnum.litEmpty)
                                 Case enLogItemTypesEnum.litHourStart
                                     ' end of hour split group...
-                                    If (hsf And enLogItemFlags.qhsfRunToTime) <> 0 Then
+                                    If (v4Flags And enLogItemFlags.qhsfRunToTime) <> 0 Then
                                         .Information(1) = LogItemAbsoluteStartTypeEnum.eAbsoluteStartSplitend
                                         .ItemStatus = LogItemStatusEnum.Good
                                     End If
@@ -413,7 +410,6 @@ Module Myriad4Declarations
                                     ' Numeric slots 1-3 and string slots 1-4 are moved into the
                                     ' params. CLng rounds, and Val gives 0 for text that is not a
                                     ' number.
-                                    aHParams.NumberItems = 0
                                     aHParams.NumberItems = CLng(.Information(1))
                                     aHParams.SelectionMode = CType(CInt(.Information(2)), AutoHookParams.SelectionModeEnum)
                                     aHParams.NumberHours = CLng(.Information(3))
@@ -441,23 +437,23 @@ Module Myriad4Declarations
                                     ' only have content in the FieldOne un-processed (ie unsplit sections script).
                                     ' we also have the problem that the section names may have to be changed so that the script will process properly.
 
-                                    If (wsns > "") Or .ItemReference > "" Then
+                                    If (studioNotes > "") Or .ItemReference > "" Then
                                         ' This is set before AiVoiceLinkItem is built from lithis,
                                         ' so that it sees the value.
                                         lithis.Information(3) = 1
                                         ' create the voice linkparams...
-                                        Dim ailip As New AiVoiceLinkItem(lithis)
+                                        Dim voiceLinkItem As New AiVoiceLinkItem(lithis)
 
                                         ' we always now use the manual script....
-                                        ailip.Params.UseManualScript = True
+                                        voiceLinkItem.Params.UseManualScript = True
                                         ' The whole studio note becomes one section. Its voice
                                         ' reference is the item reference, when one is given.
-                                        Dim aiVLS As New AiVoiceLinkSection(wsns)
-                                        If .ItemReference > "" Then aiVLS.VoiceReference = .ItemReference
-                                        ailip.Sections = New List(Of AiVoiceLinkSection)(
-                                            New AiVoiceLinkSection() {aiVLS})
+                                        Dim voiceLinkSection As New AiVoiceLinkSection(studioNotes)
+                                        If .ItemReference > "" Then voiceLinkSection.VoiceReference = .ItemReference
+                                        voiceLinkItem.Sections = New List(Of AiVoiceLinkSection)(
+                                            New AiVoiceLinkSection() {voiceLinkSection})
                                         ' put info into the lithis & then the element...
-                                        ailip.SetIntoLogItem(lithis)
+                                        voiceLinkItem.SetIntoLogItem(lithis)
 
                                     End If
                             End Select
