@@ -346,10 +346,10 @@ Partial Class Application
         End If
 
         SharedSettings = New SharedSettings()
-        Dim loadSuccess = SharedSettings.LoadProfile(ProfileName, True)
+        Dim loadResult = SharedSettings.LoadProfile(ProfileName, True)
         ' Only NotFound and Failed stop startup; any other LoadProfile result lets startup
         ' continue.
-        If loadSuccess = SharedSettings.LoadSettingsResultEnum.NotFound Or loadSuccess = SharedSettings.LoadSettingsResultEnum.Failed Then
+        If loadResult = SharedSettings.LoadSettingsResultEnum.NotFound Or loadResult = SharedSettings.LoadSettingsResultEnum.Failed Then
             MessageBox.Show("There is a problem with your Settings, please run the main Myriad Playout application to review the settings.", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
             Debug.ExitMethod("failed to SharedSettings.LoadProfile")
             Return ExitCodesEnum.ProfileDatabaseProblem
